@@ -654,7 +654,7 @@ exitsub:
         Do
             a += 1
 
-            If TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) > 60 Then
+            If a < TPX_BoschTrackPointCnt AndAlso TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) > 60 Then
 
                 ' Assigning the quotient to an Integer rounds it to the nearest whole number, with
                 ' halves going to the even one. Example: a 90 s gap gives 4.5, so 4 points go in
