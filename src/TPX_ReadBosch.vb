@@ -146,6 +146,7 @@ Module TPX_ReadBosch
                 TPX_BoschHeartRateBpm(zaehlerb) = -1
                 TPX_BoschAltitude(zaehlerb) = -1
                 TPX_BoschTrackPointValid(zaehlerb) = False
+                Dim Profilwechsel = False
 
                 besofar += 1
                 ' The form's point counter is updated and messages are processed for every point,
@@ -218,15 +219,18 @@ Module TPX_ReadBosch
                         If TPX_BoschDistanceMeters(zaehlerb) < altdist Then
                             besotal = altdist
                             TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + besotal
-                            ' The point where the counter fell back is given zero cadence and
-                            ' speed.
-                            TPX_BoschCadence(zaehlerb) = 0
-                            TPX_BoschSpeed(zaehlerb) = 0
+                            Profilwechsel = True
                         End If
                         TPX_BoschTrackPointValid(zaehlerb) = True
 
                     End If
                 Next zaehlerc
+                ' The point where the counter fell back is given zero cadence and speed. This comes
+                ' after all its fields are read, since Cadence and Speed follow DistanceMeters.
+                If Profilwechsel Then
+                    TPX_BoschCadence(zaehlerb) = 0
+                    TPX_BoschSpeed(zaehlerb) = 0
+                End If
 
             End If
         Loop Until i >= BoschTPXFileLength
