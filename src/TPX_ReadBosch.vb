@@ -115,8 +115,8 @@ Module TPX_ReadBosch
         Dim ss As String
         ' besofar only counts points for the progress box.
         Dim besofar = 0
-        Dim besotal = 0 'Akkumulation der Distanzkorrekturen
-        Dim altdist = 0
+        Dim besotal As Double = 0 'Akkumulation der Distanzkorrekturen
+        Dim altdist As Double = 0
 
         Do
             zaehler += 1
