@@ -314,7 +314,8 @@ exitsub:
     End Sub
 
     ''' <summary>
-    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm.
+    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm, but only -1 itself marks a gap, since
+    ''' real values can be negative.
     ''' </summary>
     Public Sub TPXBoschInterpolateAltitude()
 
@@ -323,7 +324,7 @@ exitsub:
         Do
             zaehler = zaehler + 1
             If zaehler > TPX_BoschTrackPointCnt Then Exit Do
-            If TPX_BoschAltitude(zaehler) > -1 Then 'found a value
+            If TPX_BoschAltitude(zaehler) <> -1 Then 'found a value
                 'Step 1 at the beginning
                 For zaehlerc = 1 To zaehler - 1
                     TPX_BoschAltitude(zaehlerc) = TPX_BoschAltitude(zaehler)
@@ -331,7 +332,7 @@ exitsub:
                 zaehler = 0
                 Do
                     zaehler = zaehler + 1
-                    If TPX_BoschAltitude(zaehler) > -1 Then 'found a value
+                    If TPX_BoschAltitude(zaehler) <> -1 Then 'found a value
                         zaehlerb = zaehler
                         'found a next value
                         Do
@@ -343,7 +344,7 @@ exitsub:
                                 Next
                                 GoTo exitsub
                             End If
-                        Loop Until TPX_BoschAltitude(zaehlerb) > -1
+                        Loop Until TPX_BoschAltitude(zaehlerb) <> -1
                         'step 1, interpolate
                         If zaehlerb - zaehler > 1 Then
                             For zaehlerc = zaehler + 1 To zaehlerb - 1
@@ -408,7 +409,8 @@ exitsub:
     End Sub
 
     ''' <summary>
-    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm.
+    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm, but only -1 itself marks a gap, since
+    ''' real values can be negative.
     ''' </summary>
     Public Sub TPXBoschInterpolateLatitude()
 
@@ -417,7 +419,7 @@ exitsub:
         Do
             zaehler = zaehler + 1
             If zaehler > TPX_BoschTrackPointCnt Then Exit Do
-            If TPX_BoschLatitude(zaehler) > -1 Then 'found a value
+            If TPX_BoschLatitude(zaehler) <> -1 Then 'found a value
                 'Step 1 at the beginning
                 For zaehlerc = 1 To zaehler - 1
                     TPX_BoschLatitude(zaehlerc) = TPX_BoschLatitude(zaehler)
@@ -425,7 +427,7 @@ exitsub:
                 zaehler = 0
                 Do
                     zaehler = zaehler + 1
-                    If TPX_BoschLatitude(zaehler) > -1 Then 'found a value
+                    If TPX_BoschLatitude(zaehler) <> -1 Then 'found a value
                         zaehlerb = zaehler
                         'found a next value
                         Do
@@ -437,7 +439,7 @@ exitsub:
                                 Next
                                 GoTo exitsub
                             End If
-                        Loop Until TPX_BoschLatitude(zaehlerb) > -1
+                        Loop Until TPX_BoschLatitude(zaehlerb) <> -1
                         'step 1, interpolate
                         If zaehlerb - zaehler > 1 Then
                             For zaehlerc = zaehler + 1 To zaehlerb - 1
@@ -455,7 +457,8 @@ exitsub:
     End Sub
 
     ''' <summary>
-    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm.
+    ''' Same fill scheme as TPXBoschInterpolateHeartRateBpm, but only -1 itself marks a gap, since
+    ''' real values can be negative.
     ''' </summary>
     Public Sub TPXBoschInterpolateLongitude()
 
@@ -464,7 +467,7 @@ exitsub:
         Do
             zaehler = zaehler + 1
             If zaehler > TPX_BoschTrackPointCnt Then Exit Do
-            If TPX_BoschLongitude(zaehler) > -1 Then 'found a value
+            If TPX_BoschLongitude(zaehler) <> -1 Then 'found a value
                 'Step 1 at the beginning
                 For zaehlerc = 1 To zaehler - 1
                     TPX_BoschLongitude(zaehlerc) = TPX_BoschLongitude(zaehler)
@@ -472,7 +475,7 @@ exitsub:
                 zaehler = 0
                 Do
                     zaehler = zaehler + 1
-                    If TPX_BoschLongitude(zaehler) > -1 Then 'found a value
+                    If TPX_BoschLongitude(zaehler) <> -1 Then 'found a value
                         zaehlerb = zaehler
                         'found a next value
                         Do
@@ -484,7 +487,7 @@ exitsub:
                                 Next
                                 GoTo exitsub
                             End If
-                        Loop Until TPX_BoschLongitude(zaehlerb) > -1
+                        Loop Until TPX_BoschLongitude(zaehlerb) <> -1
                         'step 1, interpolate
                         If zaehlerb - zaehler > 1 Then
                             For zaehlerc = zaehler + 1 To zaehlerb - 1

@@ -30,6 +30,17 @@ Public Class InterpolateTests
         Next
         TPXBoschInterpolate()
         Assert.All(TPX_BoschWatts.Skip(1).Take(9), Sub(Watts) Assert.Equal(-1.0, Watts))
+
+        ' Position and altitude can be negative: only -1 itself is a gap.
+        Dim Signed = {TPX_BoschLatitude, TPX_BoschLongitude, TPX_BoschAltitude}
+        For Each Field In Signed
+            For i = 1 To 9
+                Field(i) = -0.5 - i
+            Next
+            Field(5) = -1
+        Next
+        TPXBoschInterpolate()
+        Assert.All(Signed, Sub(Field) Assert.Equal({-1.5, -2.5, -3.5, -4.5, -5.5, -6.5, -7.5, -8.5, -9.5}, Field.Skip(1).Take(9)))
     End Sub
 
     <Fact>
