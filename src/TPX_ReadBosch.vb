@@ -663,10 +663,9 @@ exitsub:
 
             If a < TPX_BoschTrackPointCnt AndAlso TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) > 60 Then
 
-                ' Assigning the quotient to an Integer rounds it to the nearest whole number, with
-                ' halves going to the even one. Example: a 90 s gap gives 4.5, so 4 points go in
-                ' at +20, +40, +60 and +80 s.
-                sek_differenz = (TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a)) / 20
+                ' Only whole 20 s steps that end before the next point count. Example: a 90 s gap
+                ' gives 4 points at +20, +40, +60 and +80 s, and a 70 s or an 80 s gap gives 3.
+                sek_differenz = (TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) - 1) \ 20
 
                 'move all trackpoints by sek_differenz
                 For i = TPX_BoschTrackPointCnt To a + 1 Step -1

@@ -45,11 +45,11 @@ Public Class InterpolateTests
 
     <Fact>
     Public Sub InsertBreakFillsAPauseOver60sWithIdlePoints()
-        ' The second point comes 90 s after the first, the third 60 s after the second.
-        TPX_BoschTrackPointCnt = 3
-        Dim Times = {"2026-05-01T10:59:50Z", "2026-05-01T11:01:20Z", "2026-05-01T11:02:20Z"}
-        Dim Seconds = {39590, 39680, 39740}
-        For i = 1 To 3
+        ' The points come 90 s, 60 s, 70 s and 80 s apart.
+        TPX_BoschTrackPointCnt = 5
+        Dim Times = {"2026-05-01T10:59:50Z", "2026-05-01T11:01:20Z", "2026-05-01T11:02:20Z", "2026-05-01T11:03:30Z", "2026-05-01T11:04:50Z"}
+        Dim Seconds = {39590, 39680, 39740, 39810, 39890}
+        For i = 1 To 5
             TPX_BoschTime(i) = Times(i - 1)
             TPX_BoschTimeSecond(i) = Seconds(i - 1)
             TPX_BoschCadence(i) = 70
@@ -64,10 +64,12 @@ Public Class InterpolateTests
 
         TPXBoschInsertBreak()
 
-        Assert.Equal(7, TPX_BoschTrackPointCnt)
+        Assert.Equal(15, TPX_BoschTrackPointCnt)
         Assert.Equal({"2026-05-01T10:59:50Z", "2026-05-01T11:00:10Z", "2026-05-01T11:00:30Z", "2026-05-01T11:00:50Z",
                       "2026-05-01T11:01:10Z", "2026-05-01T11:01:20Z", "2026-05-01T11:02:20Z"}, TPX_BoschTime.Skip(1).Take(7))
-        Assert.Equal({39590, 39610, 39630, 39650, 39670, 39680, 39740}, TPX_BoschTimeSecond.Skip(1).Take(7))
+        ' Idle points come only before the next point, so times keep rising.
+        Assert.Equal({39590, 39610, 39630, 39650, 39670, 39680, 39740, 39760, 39780, 39800, 39810, 39830, 39850, 39870, 39890},
+                     TPX_BoschTimeSecond.Skip(1).Take(15))
         ' Idle points: no motion, everything else held from the point before the pause.
         For i = 2 To 5
             Assert.Equal({0.0, 0, 0, 49, 12, 101, 501, 1000},
