@@ -145,6 +145,7 @@ Module TPX_ReadBosch
                 TPX_BoschLongitude(zaehlerb) = -1
                 TPX_BoschHeartRateBpm(zaehlerb) = -1
                 TPX_BoschAltitude(zaehlerb) = -1
+                TPX_BoschDistanceMeters(zaehlerb) = -1
                 TPX_BoschTrackPointValid(zaehlerb) = False
                 Dim Profilwechsel = False
 

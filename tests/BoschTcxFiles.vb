@@ -32,13 +32,14 @@ Public MustInherit Class BoschTcxFiles
     End Function
 
     ''' <summary>
-    ''' One track point at Time (hh:mm:ss), with cadence 70 and speed 5. An empty HeartRate leaves
-    ''' out heart rate and position.
+    ''' One track point at Time (hh:mm:ss), with cadence 70 and speed 5. An empty Distance leaves out
+    ''' the distance, and an empty HeartRate heart rate and position.
     ''' </summary>
     Protected Shared Function BoschPoint(Time As String, Distance As String, Optional HeartRate As String = "110") As String()
         Dim Lines As New List(Of String) From {"<Trackpoint>", "<Time>2026-05-01T" & Time & "Z</Time>"}
         If HeartRate <> "" Then Lines.AddRange({"<Position>", "<LatitudeDegrees>48.1</LatitudeDegrees>", "<LongitudeDegrees>11.5</LongitudeDegrees>", "</Position>"})
-        Lines.AddRange({"<AltitudeMeters>520.5</AltitudeMeters>", "<DistanceMeters>" & Distance & "</DistanceMeters>"})
+        Lines.Add("<AltitudeMeters>520.5</AltitudeMeters>")
+        If Distance <> "" Then Lines.Add("<DistanceMeters>" & Distance & "</DistanceMeters>")
         If HeartRate <> "" Then Lines.AddRange({"<HeartRateBpm>", "<Value>" & HeartRate & "</Value>", "</HeartRateBpm>"})
         Lines.AddRange({"<Cadence>70</Cadence>", "<Extensions>", "<TPX xmlns=""http://www.garmin.com/xmlschemas/ActivityExtension/v2"">",
                         "<Speed>5.0</Speed>", "<Watts>150</Watts>", "</TPX>", "</Extensions>", "</Trackpoint>"})
