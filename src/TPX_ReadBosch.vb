@@ -113,9 +113,9 @@ Module TPX_ReadBosch
         Dim hh As String
         Dim mm As String
         Dim ss As String
-        ' besofar only counts points for the progress box.
-        Dim besofar = 0
-        Dim besotal As Double = 0 'Akkumulation der Distanzkorrekturen
+        ' anzahlpunkte only counts points for the progress box.
+        Dim anzahlpunkte = 0
+        Dim distanzkorrektur As Double = 0 'Akkumulation der Distanzkorrekturen
         Dim altdist As Double = 0
 
         Do
@@ -149,10 +149,10 @@ Module TPX_ReadBosch
                 TPX_BoschTrackPointValid(zaehlerb) = False
                 Dim Profilwechsel = False
 
-                besofar += 1
+                anzahlpunkte += 1
                 ' The form's point counter is updated and messages are processed for every point,
                 ' which keeps the window responsive during long files.
-                TCX_Bosch2GarminConverter.TextBoxAnzahlTrackPunkte.Text = CStr(besofar)
+                TCX_Bosch2GarminConverter.TextBoxAnzahlTrackPunkte.Text = CStr(anzahlpunkte)
                 Application.DoEvents()
 
                 For zaehlerc = zaehler + 1 To i - 1
@@ -206,20 +206,20 @@ Module TPX_ReadBosch
                     End If
                     If str_BoschTPXFile(zaehlerc).Contains("<DistanceMeters>") Then
                         position = InStr(str_BoschTPXFile(zaehlerc), ">")
-                        ' A profile change restarts the file's distance counter. besotal is the
-                        ' offset added to every later reading, and altdist is the highest
+                        ' A profile change restarts the file's distance counter. distanzkorrektur
+                        ' is the offset added to every later reading, and altdist is the highest
                         ' corrected distance so far. When a reading falls below altdist, the
                         ' offset becomes altdist. Example: altdist 5000 and a raw reading of 40
-                        ' give 40 < 5000, so besotal becomes 5000 and the point stores 5040. Later
-                        ' readings keep that offset, so the distance keeps rising.
-                        TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + besotal
+                        ' give 40 < 5000, so distanzkorrektur becomes 5000 and the point stores
+                        ' 5040. Later readings keep that offset, so the distance keeps rising.
+                        TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + distanzkorrektur
                         'Korrektur der Distanz bei Profilwechsel, d.h. Distanz bleibt konstant
                         If TPX_BoschDistanceMeters(zaehlerb) > altdist Then
                             altdist = TPX_BoschDistanceMeters(zaehlerb)
                         End If
                         If TPX_BoschDistanceMeters(zaehlerb) < altdist Then
-                            besotal = altdist
-                            TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + besotal
+                            distanzkorrektur = altdist
+                            TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + distanzkorrektur
                             Profilwechsel = True
                         End If
                         TPX_BoschTrackPointValid(zaehlerb) = True
