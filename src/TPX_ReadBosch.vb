@@ -655,7 +655,7 @@ exitsub:
     Public Sub TPXBoschInsertBreak()
 
         Dim i, a As Integer
-        Dim sek_differenz, diffhh, diffmm, diffss As Integer
+        Dim pausenpunkte, diffhh, diffmm, diffss As Integer
         Dim zaehlerc As Integer
 
         a = 0
@@ -666,28 +666,28 @@ exitsub:
 
                 ' Only whole 20 s steps that end before the next point count. Example: a 90 s gap
                 ' gives 4 points at +20, +40, +60 and +80 s, and a 70 s or an 80 s gap gives 3.
-                sek_differenz = (TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) - 1) \ 20
+                pausenpunkte = (TPX_BoschTimeSecond(a + 1) - TPX_BoschTimeSecond(a) - 1) \ 20
 
-                'move all trackpoints by sek_differenz
+                'move all trackpoints by pausenpunkte
                 For i = TPX_BoschTrackPointCnt To a + 1 Step -1
-                    TPX_BoschTime(i + sek_differenz) = TPX_BoschTime(i)
-                    TPX_BoschTimeSecond(i + sek_differenz) = TPX_BoschTimeSecond(i)
-                    TPX_BoschCadence(i + sek_differenz) = TPX_BoschCadence(i)
-                    TPX_BoschSpeed(i + sek_differenz) = TPX_BoschSpeed(i)
-                    TPX_BoschWatts(i + sek_differenz) = TPX_BoschWatts(i)
-                    TPX_BoschLatitude(i + sek_differenz) = TPX_BoschLatitude(i)
-                    TPX_BoschLongitude(i + sek_differenz) = TPX_BoschLongitude(i)
-                    TPX_BoschHeartRateBpm(i + sek_differenz) = TPX_BoschHeartRateBpm(i)
-                    TPX_BoschAltitude(i + sek_differenz) = TPX_BoschAltitude(i)
-                    TPX_BoschDistanceMeters(i + sek_differenz) = TPX_BoschDistanceMeters(i)
-                    TPX_BoschTrackPointValid(i + sek_differenz) = TPX_BoschTrackPointValid(i)
+                    TPX_BoschTime(i + pausenpunkte) = TPX_BoschTime(i)
+                    TPX_BoschTimeSecond(i + pausenpunkte) = TPX_BoschTimeSecond(i)
+                    TPX_BoschCadence(i + pausenpunkte) = TPX_BoschCadence(i)
+                    TPX_BoschSpeed(i + pausenpunkte) = TPX_BoschSpeed(i)
+                    TPX_BoschWatts(i + pausenpunkte) = TPX_BoschWatts(i)
+                    TPX_BoschLatitude(i + pausenpunkte) = TPX_BoschLatitude(i)
+                    TPX_BoschLongitude(i + pausenpunkte) = TPX_BoschLongitude(i)
+                    TPX_BoschHeartRateBpm(i + pausenpunkte) = TPX_BoschHeartRateBpm(i)
+                    TPX_BoschAltitude(i + pausenpunkte) = TPX_BoschAltitude(i)
+                    TPX_BoschDistanceMeters(i + pausenpunkte) = TPX_BoschDistanceMeters(i)
+                    TPX_BoschTrackPointValid(i + pausenpunkte) = TPX_BoschTrackPointValid(i)
                 Next
                 ' The count grows here, so the loop condition also covers the inserted points.
-                TPX_BoschTrackPointCnt += sek_differenz
+                TPX_BoschTrackPointCnt += pausenpunkte
 
-                'insert trackpoints from a to a+sek_differenz
+                'insert trackpoints from a to a+pausenpunkte
                 zaehlerc = 0
-                For i = a + 1 To a + sek_differenz
+                For i = a + 1 To a + pausenpunkte
                     zaehlerc += 1
                     ' Positions 12, 15 and 18 of the stored time string hold the hour, minute and
                     ' second digits.
