@@ -90,11 +90,11 @@ Module TPX_ReadBosch
                 ' The heart rate summary keeps its number on the following line, so that line is
                 ' parsed.
                 position = InStr(str_BoschTPXFile(zaehler + 1), ">")
-                TPX_BoschAverageHeartRateBpm = Val((Mid(str_BoschTPXFile(zaehler + 1), position + 1)))
+                TPX_BoschAverageHeartRateBpm = Val(Mid(str_BoschTPXFile(zaehler + 1), position + 1))
             End If
             If str_BoschTPXFile(zaehler).Contains("<MaximumHeartRateBpm") Then
                 position = InStr(str_BoschTPXFile(zaehler + 1), ">")
-                TPX_BoschMaximumHeartRateBpm = Val((Mid(str_BoschTPXFile(zaehler + 1), position + 1)))
+                TPX_BoschMaximumHeartRateBpm = Val(Mid(str_BoschTPXFile(zaehler + 1), position + 1))
             End If
             If str_BoschTPXFile(zaehler).Contains("<Id>") Then
                 position = InStr(str_BoschTPXFile(zaehler), ">")
@@ -186,12 +186,12 @@ Module TPX_ReadBosch
                         ' As in the summary, the heart rate number sits on the next line, inside a
                         ' Value element.
                         position = InStr(str_BoschTPXFile(zaehlerc + 1), ">")
-                        TPX_BoschHeartRateBpm(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc + 1), position + 1)))
+                        TPX_BoschHeartRateBpm(zaehlerb) = Val(Mid(str_BoschTPXFile(zaehlerc + 1), position + 1))
                         TPX_BoschTrackPointValid(zaehlerb) = True
                     End If
                     If str_BoschTPXFile(zaehlerc).Contains("<LatitudeDegrees>") Then
                         position = InStr(str_BoschTPXFile(zaehlerc), ">")
-                        TPX_BoschLatitude(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1)))
+                        TPX_BoschLatitude(zaehlerb) = Val(Mid(str_BoschTPXFile(zaehlerc), position + 1))
                         TPX_BoschTrackPointValid(zaehlerb) = True
                     End If
                     If str_BoschTPXFile(zaehlerc).Contains("<LongitudeDegrees>") Then
@@ -201,7 +201,7 @@ Module TPX_ReadBosch
                     End If
                     If str_BoschTPXFile(zaehlerc).Contains("<AltitudeMeters>") Then
                         position = InStr(str_BoschTPXFile(zaehlerc), ">")
-                        TPX_BoschAltitude(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1)))
+                        TPX_BoschAltitude(zaehlerb) = Val(Mid(str_BoschTPXFile(zaehlerc), position + 1))
                         TPX_BoschTrackPointValid(zaehlerb) = True
                     End If
                     If str_BoschTPXFile(zaehlerc).Contains("<DistanceMeters>") Then
@@ -212,14 +212,14 @@ Module TPX_ReadBosch
                         ' offset becomes altdist. Example: altdist 5000 and a raw reading of 40
                         ' give 40 < 5000, so distanzkorrektur becomes 5000 and the point stores
                         ' 5040. Later readings keep that offset, so the distance keeps rising.
-                        TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + distanzkorrektur
+                        TPX_BoschDistanceMeters(zaehlerb) = Val(Mid(str_BoschTPXFile(zaehlerc), position + 1)) + distanzkorrektur
                         'Korrektur der Distanz bei Profilwechsel, d.h. Distanz bleibt konstant
                         If TPX_BoschDistanceMeters(zaehlerb) > altdist Then
                             altdist = TPX_BoschDistanceMeters(zaehlerb)
                         End If
                         If TPX_BoschDistanceMeters(zaehlerb) < altdist Then
                             distanzkorrektur = altdist
-                            TPX_BoschDistanceMeters(zaehlerb) = Val((Mid(str_BoschTPXFile(zaehlerc), position + 1))) + distanzkorrektur
+                            TPX_BoschDistanceMeters(zaehlerb) = Val(Mid(str_BoschTPXFile(zaehlerc), position + 1)) + distanzkorrektur
                             Profilwechsel = True
                         End If
                         TPX_BoschTrackPointValid(zaehlerb) = True
